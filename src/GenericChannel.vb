@@ -106,6 +106,9 @@ Partial Public Class GenericChannel
     End Property
 
 
+    Public Sub New()
+    End Sub
+
     Public Sub New(ByVal channelName As String)
         Me.New()
         ' The field is set directly, so no PropertyChanged is raised during construction.

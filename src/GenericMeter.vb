@@ -25,6 +25,12 @@ Public MustInherit Class GenericMeter
 
     Protected m_LockObject As Object
 
+    Public Sub New()
+        Me.m_Channels = New Dictionary(Of String, IChannel)
+        Me.m_ColorSegments = New List(Of ColorSegment)
+        Me.m_LockObject = New Object
+        Me.m_DecayTimer = New Timer With {.Interval = 10}
+    End Sub
 
 
 #Region " Properties "
