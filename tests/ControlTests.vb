@@ -208,7 +208,8 @@ Public Class ControlTests
     <Fact>
     Public Sub ComRegisterFunctionsWriteAndRemoveControlKeys()
         Dim keyName = "CLSID\{" & MiveNix.ClassId & "}"
-        Dim existed = Registry.ClassesRoot.OpenSubKey(keyName) IsNot Nothing
+        ' The first key that the test makes is removed again at its end.
+        Dim created = If(Registry.ClassesRoot.OpenSubKey("CLSID") Is Nothing, "CLSID", If(Registry.ClassesRoot.OpenSubKey(keyName) Is Nothing, keyName, Nothing))
         Dim methods = GetType(MiveNix).GetMethods(BindingFlags.NonPublic Or BindingFlags.Static)
         Dim register = methods.Single(Function(m) m.IsDefined(GetType(Runtime.InteropServices.ComRegisterFunctionAttribute), False))
         Dim unregister = methods.Single(Function(m) m.IsDefined(GetType(Runtime.InteropServices.ComUnregisterFunctionAttribute), False))
@@ -222,7 +223,7 @@ Public Class ControlTests
             Assert.Null(Registry.ClassesRoot.OpenSubKey(keyName & "\MiscStatus"))
             unregister.Invoke(Nothing, {GetType(MiveNix)})
         Finally
-            If Not existed Then Registry.ClassesRoot.DeleteSubKeyTree(keyName, False)
+            If created IsNot Nothing Then Registry.ClassesRoot.DeleteSubKeyTree(created, False)
         End Try
     End Sub
 
