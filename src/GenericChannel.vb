@@ -34,12 +34,11 @@ Partial Public Class GenericChannel
             Return m_PercentValue
         End Get
         Set(ByVal value As Double)
-            ' Previous is overwritten on every set, even when the value is unchanged. Setting the
-            ' same value twice makes Previous equal current, which stops the decay animation for
-            ' this channel.
+            ' Previous is kept when the value is unchanged, so a repeated level lets the decay
+            ' animation run on to it.
             Dim mustUpdate As Boolean = False
-            m_PreviousPercentValue = m_PercentValue
             If m_PercentValue <> value Then
+                m_PreviousPercentValue = m_PercentValue
                 m_PercentValue = value
                 ' A fall is not animated. LastPeak and DecayProgress jump straight to the new
                 ' lower value.

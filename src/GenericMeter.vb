@@ -10,6 +10,7 @@ Public MustInherit Class GenericMeter
     Private m_BackGroundColor As Color
     Private m_ChannelPad As Integer
     Private m_ColorSegments As List(Of ColorSegment)
+    Protected m_ColorSegmentsSet As Boolean
 
     Protected m_Channels As Dictionary(Of String, IChannel)
     Protected m_MeterLayoutHasChanged As Boolean
@@ -79,6 +80,7 @@ Public MustInherit Class GenericMeter
             ' Unlike the other setters, this always flags the layout, even when the same list is
             ' assigned again.
             Me.m_ColorSegments = value
+            Me.m_ColorSegmentsSet = True
             Me.m_MeterLayoutHasChanged = True
         End Set
     End Property
@@ -234,6 +236,7 @@ Public MustInherit Class GenericMeter
         ' rebuilt at the new size.
         Me.m_MeterSize = meterSize
         SyncLock m_LockObject
+            If Not Me.m_MeterGraphicsBuffer Is Nothing Then Me.m_MeterGraphicsBuffer.Dispose()
             Me.m_MeterGraphicsBuffer = BufferedGraphicsManager.Current.Allocate(targetGraphics, New Rectangle(0, 0, meterSize.Width, meterSize.Height))
         End SyncLock
 

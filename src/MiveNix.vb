@@ -580,7 +580,9 @@ Partial Public Class MiveNix
     Private Sub MiveNix_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         If (Not m_Meter Is Nothing) Then
             SyncLock m_ControlLockObject
-                m_Meter.SetMeterSize(Me.CreateGraphics, Me.Size)
+                Dim g As Graphics = Me.CreateGraphics
+                m_Meter.SetMeterSize(g, Me.Size)
+                g.Dispose()
                 RenderLed()
             End SyncLock
         End If
@@ -640,8 +642,10 @@ Partial Public Class MiveNix
     Private Sub RenderLed()
         SyncLock m_ControlLockObject
             If (Not m_Meter Is Nothing) Then
-                If (Not Size.Equals(Me.Size, m_Meter.GetMeterSize)) Then m_Meter.SetMeterSize(Me.CreateGraphics, Me.Size)
-                m_Meter.Render(Me.CreateGraphics)
+                Dim g As Graphics = Me.CreateGraphics
+                If (Not Size.Equals(Me.Size, m_Meter.GetMeterSize)) Then m_Meter.SetMeterSize(g, Me.Size)
+                m_Meter.Render(g)
+                g.Dispose()
             End If
         End SyncLock
     End Sub

@@ -86,6 +86,8 @@ Public Class ControlTests
             host.Control.DecayRate = 1000
             host.Control.SetLevel(0, 0)
             host.Control.SetLevel(-500, -500)
+            ' A steady signal repeats its level while the fall is still drawn.
+            host.Control.SetLevel(-500, -500)
             Dim left = host.Meter.GetChannel("Left")
             Dim litSeen As New List(Of Integer)
             HostedMeter.Pump(900, Sub() litSeen.Add(HostedMeter.LitLeds(left)))

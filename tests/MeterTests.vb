@@ -5,15 +5,19 @@ Public Class MeterTests
 
     Private Shared Function BuildMeter(ByVal style As String, ByVal g As Graphics) As IMeter
         Dim names As New List(Of String)({"A", "B", "C"})
-        Dim segments As New List(Of ColorSegment)({New ColorSegment(Color.Red, Color.Gray, 3), New ColorSegment(Color.Green, Color.LightGray, 30)})
+        ' Five segments, as the gradient needs, with colours unlike any scale's defaults.
+        Dim segments As New List(Of ColorSegment)
+        For Each count In {1, 1, 1, 1, 29}
+            segments.Add(New ColorSegment(Color.Blue, Color.Navy, count))
+        Next
         If style = "Led" Then Return New LedMeter(New Size(99, 200), g, names, segments)
         Return New GradientMeter(New Size(99, 200), g, names, segments)
     End Function
 
     <Theory>
-    <InlineData("Led", &HFF808080)>
-    <InlineData("Gradient", &HFF4D4D4D)>
-    Public Sub MeterWithOwnChannelsTakesValuesAndRendersToBitmap(ByVal style As String, ByVal unlitTop As Integer)
+    <InlineData("Led")>
+    <InlineData("Gradient")>
+    Public Sub MeterWithOwnChannelsAndColoursTakesValuesAndRendersToBitmap(ByVal style As String)
         Using picture As New Bitmap(99, 200), g = Graphics.FromImage(picture)
             Dim meter = BuildMeter(style, g)
             meter.AddChannel("D")
@@ -29,8 +33,8 @@ Public Class MeterTests
             Assert.Equal(25.0, meter.GetPercentValueFromDb(-250))
 
             meter.Render(g)
-            Assert.Equal(unlitTop, picture.GetPixel(16, 5).ToArgb())
-            Assert.NotEqual(unlitTop, picture.GetPixel(16, 190).ToArgb())
+            Assert.Equal(Color.Navy.ToArgb(), picture.GetPixel(16, 5).ToArgb())
+            Assert.Equal(Color.Blue.ToArgb(), picture.GetPixel(16, 190).ToArgb())
         End Using
     End Sub
 
@@ -58,7 +62,7 @@ Public Class MeterTests
         Assert.Equal(20.0, channel.DecayProgress)
         Assert.Equal(20.0, channel.LastPeak)
         channel.PercentValue = 20
-        Assert.Equal(20.0, channel.PreviousPercentValue)
+        Assert.Equal(50.0, channel.PreviousPercentValue)
     End Sub
 
 End Class

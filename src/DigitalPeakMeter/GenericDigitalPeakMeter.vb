@@ -229,6 +229,7 @@ Public MustInherit Class GenericDigitalPeakMeter
 
         maxFontSizeToDraw = Me.GetFontSize(maxSpaceToLimit, graphicsBuffer)
         If maxFontSizeToDraw > 0 Then
+            fontToDraw.Dispose()
             fontToDraw = New Font("Arial", maxFontSizeToDraw, FontStyle.Regular)
         End If
         textSpace = graphicsBuffer.Graphics.MeasureString("-60", fontToDraw)
@@ -267,6 +268,9 @@ Public MustInherit Class GenericDigitalPeakMeter
                 graphicsBuffer.Graphics.DrawString(lineValue.Caption, fontToDraw, fontBrush, defaultStartX, defaultStartY)
             Next
         End If
+        fontToDraw.Dispose()
+        fontBrush.Dispose()
+        myPen.Dispose()
     End Sub
 
 
@@ -332,6 +336,7 @@ Public MustInherit Class GenericDigitalPeakMeter
         For i = 1 To maxFontSize
             fontToDraw = New Font("Arial", i, FontStyle.Regular)
             textSpace = graphicsBuffer.Graphics.MeasureString("-60", fontToDraw)
+            fontToDraw.Dispose()
 
             If textSpace.Width >= drawSpace.Width OrElse textSpace.Height >= drawSpace.Height Then
                 maxFontSizeToDraw = i - 1
@@ -374,10 +379,11 @@ Public MustInherit Class GenericDigitalPeakMeter
                 If Me.m_MeterLayoutHasChanged Then
                     ' Order matters here. Colour segments must be set before GenerateSegments
                     ' reads them, and the segments must exist before DrawBaseMeter paints them.
+                    ' The scale's defaults are used unless ColorSegments was given.
                     ' Flags are cleared before redrawing.
                     Me.m_MeterLayoutHasChanged = False
                     Me.CalculateChannelDrawStarts()
-                    Me.SetDefaultColorSegments()
+                    If Not Me.m_ColorSegmentsSet Then Me.SetDefaultColorSegments()
                     Me.GenerateSegments()
                     Me.DrawBaseMeter()
                 End If

@@ -30,6 +30,8 @@ Public Class GradientMeter
     Public Overrides Sub SetMeterSize(targetGraphics As Graphics, meterSize As Size)
         Me.m_MeterSize = meterSize
         SyncLock Me.m_LockObject
+            If Not Me.m_MeterGraphicsBuffer Is Nothing Then Me.m_MeterGraphicsBuffer.Dispose()
+            If Not Me.m_BackgroundBuffer Is Nothing Then Me.m_BackgroundBuffer.Dispose()
             Me.m_MeterGraphicsBuffer = BufferedGraphicsManager.Current.Allocate(targetGraphics, New Rectangle(0, 0, meterSize.Width, meterSize.Height))
 
             'Just set the background buffer to be the same size as the foreground buffer, because for some reason u cannot draw on to a background 
@@ -124,6 +126,7 @@ Public Class GradientMeter
             For Each channel As GenericChannel In Me.m_Channels.Values
                 Me.m_BackgroundBuffer.Graphics.FillRectangle(colourOn, channel.DrawStart.X, channel.DrawStart.Y, eachSegmentSize.Width, Me.m_MeterSize.Height)
             Next
+            colourOn.Dispose()
 
             Call Me.DrawMetrics(Me.m_BackgroundBuffer)
             Me.DrawValue()
@@ -148,6 +151,7 @@ Public Class GradientMeter
                 End If
                 Me.m_MeterGraphicsBuffer.Graphics.FillRectangle(colourOn, channel.DrawStart.X, channel.DrawStart.Y, Me.GetChannelSize.Width, drawHeight)
             Next
+            colourOn.Dispose()
         End If
     End Sub
 
