@@ -1,7 +1,6 @@
 Option Explicit On
 Option Strict On
 
-Imports System.Drawing.Point
 Imports System.Windows.Forms
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
