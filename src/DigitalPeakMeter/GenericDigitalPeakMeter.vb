@@ -112,9 +112,7 @@ Public MustInherit Class GenericDigitalPeakMeter
     End Function
 
     Protected Sub CalculateChannelDrawStarts()
-        Dim lastChannelName As String = String.Empty
-        Dim depreciatedSize As System.Drawing.Size = Me.GetChannelSize
-        Dim eachChannelSize = depreciatedSize.Width
+        Dim eachChannelSize = Me.GetChannelSize.Width
         Dim previousPads = 0
         'Determine the draw offset for each channel.
         For Each channel In Me.m_Channels.Values
@@ -122,7 +120,6 @@ Public MustInherit Class GenericDigitalPeakMeter
             ' previous one. With 45 wide and pad 10, the starts are 0 and 55.
             channel.DrawStart = New Point(previousPads, 0)
             previousPads += eachChannelSize + Me.ChannelPad
-            lastChannelName = channel.ChannelName
         Next
  
     End Sub
