@@ -222,7 +222,6 @@ Public MustInherit Class GenericDigitalPeakMeter
         Dim myPen As Pen
         Dim fontBrush As SolidBrush
         Dim lineHeight As Single
-        Dim linePercent As Single
 
         maxFontSizeToDraw = Me.GetFontSize(maxSpaceToLimit, graphicsBuffer)
         If maxFontSizeToDraw > 0 Then
@@ -245,10 +244,7 @@ Public MustInherit Class GenericDigitalPeakMeter
                     lineHeight = Me.m_MeterSize.Height - 1
                 End If
 
-                linePercent = lineHeight
-
-
-                graphicsBuffer.Graphics.DrawLine(myPen, channelWidth, lineHeight, channelRightSide, linePercent)
+                graphicsBuffer.Graphics.DrawLine(myPen, channelWidth, lineHeight, channelRightSide, lineHeight)
 
                 ' Centres the caption in the gap, but never lets it start left of the channel
                 ' edge. The caption is drawn with its top on the line.
