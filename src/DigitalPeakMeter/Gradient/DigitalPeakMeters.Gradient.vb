@@ -75,12 +75,12 @@ Public Class GradientMeter
     Private Function GetGradientBrush(ByVal drawState As Boolean) As Drawing2D.LinearGradientBrush
         Dim blend As New Drawing2D.ColorBlend()
         Dim brushCols As Color()
-        Dim brushColours As Color
-        Dim brushColoursFirst As Color
+        Dim brushColourLast As Color
+        Dim brushColourFirst As Color
         Dim positionArray As Single()
         Dim toReturn As Drawing2D.LinearGradientBrush
-        brushColoursFirst = System.Drawing.Color.Gray
-        brushColours = System.Drawing.Color.DarkGray
+        brushColourFirst = System.Drawing.Color.Gray
+        brushColourLast = System.Drawing.Color.DarkGray
         brushCols = New Color(Me.ColorSegments.Count - 1) {}
 
         For i = 0 To Me.ColorSegments.Count - 1
@@ -91,9 +91,9 @@ Public Class GradientMeter
             End If
 
             If i = 0 Then
-                brushColoursFirst = brushCols(i)
+                brushColourFirst = brushCols(i)
             ElseIf i = Me.ColorSegments.Count - 1 Then
-                brushColours = brushCols(i)
+                brushColourLast = brushCols(i)
             End If
         Next
 
@@ -104,7 +104,7 @@ Public Class GradientMeter
 
         ' The brush runs vertically over the full meter height. The two end colours are replaced
         ' by InterpolationColors.
-        toReturn = New System.Drawing.Drawing2D.LinearGradientBrush(New System.Drawing.Point(0, 0), New System.Drawing.Point(0, m_MeterSize.Height), brushColoursFirst, brushColours)
+        toReturn = New System.Drawing.Drawing2D.LinearGradientBrush(New System.Drawing.Point(0, 0), New System.Drawing.Point(0, m_MeterSize.Height), brushColourFirst, brushColourLast)
         toReturn.InterpolationColors = blend
 
         Return toReturn
